@@ -38,7 +38,7 @@ Public Class MultiAFForm
     Protected WithEvents HyperLink1 As System.Web.UI.WebControls.HyperLink
 
     Dim sPath As String
-    Dim sRootpath As String = "UploadDir"
+    Dim sRootpath As String = "uploadDir"
 
     Dim sLookupKey As String = "all"
 
@@ -165,9 +165,9 @@ Public Class MultiAFForm
     End Sub
 
     Private Function IsInsideRoot(ByVal sFullPath As String) As Boolean
-        Dim sRoot As String = Path.GetFullPath(Server.MapPath(sRootpath)).TrimEnd("\"c).ToLower() & "\"
+        Dim sRoot As String = Path.GetFullPath(Server.MapPath(sRootpath)).TrimEnd(Path.DirectorySeparatorChar).ToLower() & Path.DirectorySeparatorChar
         Dim sCandidate As String = Path.GetFullPath(sFullPath).ToLower()
-        Return sCandidate.StartsWith(sRoot) OrElse (sCandidate.TrimEnd("\"c) & "\") = sRoot
+        Return sCandidate.StartsWith(sRoot) OrElse (sCandidate.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar) = sRoot
     End Function
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -278,7 +278,7 @@ Public Class MultiAFForm
 
         End If
 
-        Response.Redirect("Multiafform.aspx")
+        Response.Redirect("MultiAFForm.aspx")
 
     End Sub
 End Class

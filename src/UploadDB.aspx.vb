@@ -88,11 +88,11 @@ Public Class UploadDB
         Dim byteBuffer(iChunkSize - 1) As Byte
         Dim lFilePos As Long = 0
         Dim sFileData As String = ""
-        Dim sTempFolder As String = System.IO.Path.GetFullPath("c:\briefcase\temp")
+        Dim sTempFolder As String = System.IO.Path.GetFullPath("c:\briefcase\temp").Replace("\"c, System.IO.Path.DirectorySeparatorChar)
         Dim sTempPath As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(sTempFolder, sFilename & ""))
         ' Names that resolve outside the temp folder, such as ones with "..", end here; the
-        ' trailing backslash keeps a sibling like temp2 from matching.
-        If Not sTempPath.ToLower().StartsWith(sTempFolder.ToLower() & "\") Then Exit Sub
+        ' trailing separator keeps a sibling like temp2 from matching.
+        If Not sTempPath.ToLower().StartsWith(sTempFolder.ToLower() & System.IO.Path.DirectorySeparatorChar) Then Exit Sub
         dbInputConnect.Open()
         ' SequentialAccess streams the row columns in order instead of buffering the whole row.
         dbInputReader = dbInputStatement.ExecuteReader(CommandBehavior.SequentialAccess)
