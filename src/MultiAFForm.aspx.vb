@@ -189,10 +189,7 @@ Public Class MultiAFForm
             Session("Mydir") = GeneratePassword(2)
             Session("CurDir") = Server.MapPath("uploadDir")
 
-            If Directory.Exists(Session("CurDir")) Then
-                Directory.Delete(Session("CurDir"), True)
-                Directory.CreateDirectory(Session("CurDir"))
-            Else
+            If Not Directory.Exists(Session("CurDir")) Then
                 Directory.CreateDirectory(Session("CurDir"))
             End If
         End If

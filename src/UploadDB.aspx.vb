@@ -67,11 +67,11 @@ Public Class UploadDB
 
             dbAdapter.Update(dbDataSet, "Archive")
             dbConnect.Close()
-            ' Errors are ignored from here, so a failed temp file delete does not fail the
-            ' request.
-            On Error Resume Next
-            oPost.FormInputsCLR("FILE").File.Delete()
         End If
+        ' Errors are ignored from here, so a failed temp file delete does not fail the
+        ' request.
+        On Error Resume Next
+        oPost.FormInputsCLR("FILE").File.Delete()
     End Sub
 
     ''' <summary>
@@ -95,13 +95,17 @@ Public Class UploadDB
         If Not sTempPath.ToLower().StartsWith(sTempFolder.ToLower() & System.IO.Path.DirectorySeparatorChar) Then Exit Sub
         dbInputConnect.Open()
         ' SequentialAccess streams the row columns in order instead of buffering the whole row.
-        dbInputReader = dbInputStatement.ExecuteReader(CommandBehavior.SequentialAccess)
-        oFile.Name = sTempPath
-        oFile.ExportCLR(dbInputReader)
-        Response.AddHeader("Content-Disposition", "inline; filename=" & sFilename)
-        oFile.DownloadCLR(Nothing, Nothing, Nothing, Nothing)
-        oFile.Delete()
-        dbInputConnect.Close()
+        Try
+            dbInputReader = dbInputStatement.ExecuteReader(CommandBehavior.SequentialAccess)
+            oFile.Name = sTempPath
+            oFile.ExportCLR(dbInputReader)
+            Response.AddHeader("Content-Disposition", "inline; filename=" & sFilename)
+            oFile.DownloadCLR(Nothing, Nothing, Nothing, Nothing)
+        Finally
+            ' DownloadCLR ends the response, so only a Finally gets to these.
+            oFile.Delete()
+            dbInputConnect.Close()
+        End Try
         oFile = Nothing
     End Sub
 

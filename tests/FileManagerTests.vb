@@ -29,14 +29,11 @@ Public Class FileManagerTests
     End Sub
 
     <Fact>
-    Public Sub SessionStartEmptiesTheFolderInMultiAFFormOnly()
+    Public Sub NewSessionsListTheFilesAlreadyInTheFolder()
         Directory.CreateDirectory(UploadDir)
         File.WriteAllText(Path.Combine(UploadDir, "left.txt"), "left")
         Assert.Contains("action=left.txt::file", Text(Site.NewSession(), "MultiAFFormJVM.aspx"))
-        Dim page As String = Text(Site.NewSession(), "MultiAFForm.aspx")
-        Assert.DoesNotContain("DataGrid1", page)
-        Assert.Contains("Root directory", page)
-        Assert.Empty(Directory.GetFileSystemEntries(UploadDir))
+        Assert.Contains("action=left.txt::file", Text(Site.NewSession(), "MultiAFForm.aspx"))
     End Sub
 
     <Fact>
@@ -98,6 +95,7 @@ Public Class FileManagerTests
 
     <Fact>
     Public Sub ZipHoldsTheFolderFilesAndIsListed()
+        If Directory.Exists(UploadDir) Then Directory.Delete(UploadDir, True)
         Dim client As HttpClient = Site.NewSession()
         Text(client, "MultiAFForm.aspx")
         Upload(client, "a.txt", "b.txt")
