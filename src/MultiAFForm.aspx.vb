@@ -124,13 +124,13 @@ Public Class MultiAFForm
         'If we have a file, send it to the client
 
         If sAction.ToLower() = "file" Then
-            If Not IsInsideRoot(CStr(Session("CurDir")) & "\" & sName.ToString()) Then
+            If Not IsInsideRoot(CStr(Session("CurDir")) & "\" & sName) Then
                 sPath = CStr(Session("CurDir"))
                 ListDirectory("all")
                 Return
             End If
             Dim sFile As New ActiveFile.File
-            sFile.Name = CStr(Session("CurDir")) & "\" & sName.ToString()
+            sFile.Name = CStr(Session("CurDir")) & "\" & sName
             Response.Clear()
             sFile.DownloadCLR(Nothing, Nothing, Nothing, Nothing)
             Response.End()
@@ -142,12 +142,12 @@ Public Class MultiAFForm
         'If we have a directory, make it the current directory
 
         If sAction.ToLower() = "directory" Then
-            If Not IsInsideRoot(CStr(Session("CurDir")) & "\" & sName.ToString() & "\") Then
+            If Not IsInsideRoot(CStr(Session("CurDir")) & "\" & sName & "\") Then
                 sPath = CStr(Session("CurDir"))
                 ListDirectory("all")
                 Return
             End If
-            Session("CurDir") = CStr(Session("CurDir")) & "\" & sName.ToString() & "\"
+            Session("CurDir") = CStr(Session("CurDir")) & "\" & sName & "\"
             sPath = CStr(Session("CurDir"))
             ListDirectory("all")
             Return
