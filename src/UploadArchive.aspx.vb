@@ -41,14 +41,14 @@ Public Class UploadArchive
         Dim ad As New ActiveFile.Directory
         Dim ap As New ActiveFile.Post
         Dim aa As New ActiveFile.Archive
-        Dim S As String
+        Dim sUserName As String
         Dim fname As String
 
-        S = User.Identity.Name
-        If InStr(S, "\") = 0 Then
-            sZipDir = sBaseDir & "\" & S
+        sUserName = User.Identity.Name
+        If InStr(sUserName, "\") = 0 Then
+            sZipDir = sBaseDir & "\" & sUserName
         Else
-            sZipDir = sBaseDir & "\" & Mid(S, (InStr(S, "\") + 1))
+            sZipDir = sBaseDir & "\" & Mid(sUserName, (InStr(sUserName, "\") + 1))
         End If
 
         sZipFile = sZipDir & "\" & sZipFile
