@@ -66,7 +66,6 @@ Public Class MultiAFFormJVM
         Dim dir As New ActiveFile.Directory
         Dim dt As New DataTable
         Dim i As Integer
-        Dim desc As String
         Dim dr As DataRow
         Dim dv As DataView
 

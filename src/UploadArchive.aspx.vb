@@ -73,13 +73,6 @@ Public Class UploadArchive
         Dim oCmd As New System.Data.OleDb.OleDbCommand("SELECT BLOB FROM ARCHIVE where ID=1 ", oCn)
 
         Dim oFile As New ActiveFile.File
-        Dim byAr() As Byte
-        Dim BufferLen As Integer = 100
-        Dim lStartingByte As Long = 0
-        Dim sFilePath As String = ""
-
-
-        ReDim byAr(BufferLen - 1)
 
         oCn.Open()
 

@@ -84,18 +84,14 @@ Public Class UploadDB
         dbInputStatement.Parameters.Add(New OleDbParameter("FILENAME", OleDbType.VarWChar, 50)).Value = sFilename & ""
         Dim dbInputReader As OleDbDataReader
         Dim oFile As New ActiveFile.File
-        Dim iChunkSize As Integer = 100 ' size of chunk to read (bytes)
-        Dim byteBuffer(iChunkSize - 1) As Byte
-        Dim lFilePos As Long = 0
-        Dim sFileData As String = ""
         Dim sTempFolder As String = System.IO.Path.GetFullPath("c:\briefcase\temp").Replace("\"c, System.IO.Path.DirectorySeparatorChar)
         Dim sTempPath As String = System.IO.Path.GetFullPath(System.IO.Path.Combine(sTempFolder, sFilename & ""))
         ' Names that resolve outside the temp folder, such as ones with "..", end here; the
         ' trailing separator keeps a sibling like temp2 from matching.
         If Not sTempPath.ToLower().StartsWith(sTempFolder.ToLower() & System.IO.Path.DirectorySeparatorChar) Then Exit Sub
         dbInputConnect.Open()
-        ' SequentialAccess streams the row columns in order instead of buffering the whole row.
         Try
+            ' SequentialAccess streams the row columns in order instead of buffering the whole row.
             dbInputReader = dbInputStatement.ExecuteReader(CommandBehavior.SequentialAccess)
             oFile.Name = sTempPath
             oFile.ExportCLR(dbInputReader)
