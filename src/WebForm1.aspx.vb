@@ -20,10 +20,6 @@ Public Class WebForm1
 
 #End Region
 
-    ''' <summary>
-    ''' Page_Load has no steps, so loading this page runs no code from this class beyond designer
-    ''' initialization.
-    ''' </summary>
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
     End Sub
 
